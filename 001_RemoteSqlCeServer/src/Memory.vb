@@ -316,8 +316,8 @@ Public Class Memory
         Const WM_LBUTTONDOWN As Integer = &H201
         Const WM_NOTIFY_TRAY As Integer = &H400 + 2001
 
-        Dim example As frmSqlCEServer
-        Public Sub New(ByVal example As frmSqlCEServer)
+        Dim example As System.Windows.Forms.Form
+        Public Sub New(ByVal example As System.Windows.Forms.Form)
             Me.example = example
 
         End Sub

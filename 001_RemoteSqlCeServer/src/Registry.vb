@@ -30,7 +30,7 @@ Public Class Registry
                                                             ByRef phkResult As Int32) As Int32
 
     Private Declare Function RegCreateKeyExW Lib "Coredll.dll" (ByVal hKey As Int32, ByVal lpSubKey As String, _
-                                                            ByVal lpReserved As Int32, ByVal lpClass As String, _
+                                                            ByVal lpReserved As Int32, <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpClass As String, _
                                                             ByVal dwOptions As Int32, ByVal samDesired As Int32, _
                                                             ByRef lpSecurityAttributes As Int32, ByRef phkResult As Int32, _
                                                             ByRef lpdwDisposition As Int32) As Int32

@@ -150,7 +150,7 @@ Public Class frmSqlCEServer
                         Sbuff = "DBAS"
                         Load_Ignored_Bases()
                         arrBases = New ArrayList()
-                        Search_For_Bases("\")
+                        Search_For_Bases("/")
                         Add_Files_From_Root()
                         arrBases.Sort()
                         Dim d As Object
@@ -329,7 +329,7 @@ Public Class frmSqlCEServer
         Dim moduleName As String
         Dim xMajor, xMinor, xBuild As String
         Current_Position("Creating notifyicon")
-        moduleName = System.Reflection.Assembly.GetExecutingAssembly.GetModules(0).FullyQualifiedName
+        moduleName = System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0).FullyQualifiedName
         'Extract icon - Needs PocketPc2002 or higher apparently!
         If System.Environment.OSVersion.Version.Major >= 3 Then
             Memory.ExtractIconEx(moduleName, 0, 0, xIcon, 1)

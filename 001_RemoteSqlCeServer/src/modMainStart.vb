@@ -34,6 +34,8 @@ Module modMainStart
         Next
         Try
             Current_Position("Starting in sub main")
+            ' Mono's message loop keeps exceptions inside Run; handed on, they reach the Catch as on the device.
+            AddHandler System.Windows.Forms.Application.ThreadException, Sub(sender, e) Throw e.Exception
             ' Run blocks until the form closes, and any exception escaping it reaches the Catch
             ' below.
             System.Windows.Forms.Application.Run(New frmSqlCEServer())

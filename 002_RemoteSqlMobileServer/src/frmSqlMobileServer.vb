@@ -165,7 +165,7 @@ Public Class frmSqlMobileServer
                         Sbuff = "DBAS"
                         Load_Ignored_Bases()
                         arrBases = New ArrayList
-                        Search_For_Bases("\")
+                        Search_For_Bases("/")
                         Add_Files_From_Root()
                         arrBases.Sort()
                         For Each item As Object In arrBases

@@ -31,6 +31,8 @@ Friend Module modMainStart
 
         Try
             Current_Position("Starting in sub main")
+            ' Mono's message loop keeps exceptions inside Run; handed on, they reach the Catch as on the device.
+            AddHandler Application.ThreadException, Sub(sender, e) Throw e.Exception
             ' Every flag is set before the main window is created, and Application.Run blocks
             ' until that window closes.
             Application.Run(New frmSqlMobileServer)

@@ -1,0 +1,16 @@
+Imports Xunit
+
+''' <summary>The main window, its buttons and the switches it starts with.</summary>
+Public Class WindowTests
+
+    <Theory, InlineData("001"), InlineData("002")>
+    Public Sub Start_shows_the_main_window_acting_as_a_client_on_a_new_device(ByVal part As String)
+        Using device As New Device(part)
+            device.Start_Shown()
+            For Each sControl As String In {"Settings", "Connect", "Hide", "Exit", "Acting as a Client to ppp_peer"}
+                Assert.True(Screen.Shown(sControl), sControl)
+            Next
+        End Using
+    End Sub
+
+End Class
