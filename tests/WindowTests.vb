@@ -13,4 +13,15 @@ Public Class WindowTests
         End Using
     End Sub
 
+    <Theory, InlineData("001"), InlineData("002")>
+    Public Sub Hide_switch_starts_hidden_and_the_PC_is_served(ByVal part As String)
+        Using device As New Device(part)
+            device.Start("-H", "-L")
+            Using pc As PC = PC.Connect()
+                Assert.Equal("SEPO", pc.Ask("SEPR|"))
+                Assert.False(Screen.Shown(device.Title))
+            End Using
+        End Using
+    End Sub
+
 End Class

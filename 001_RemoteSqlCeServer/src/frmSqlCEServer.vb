@@ -373,6 +373,7 @@ Public Class frmSqlCEServer
             Dim ee As New System.EventArgs
             cmdConnect_Click(Me, ee)
         End If
+        If bHideForm Then Me.BeginInvoke(New MethodInvoker(AddressOf Me.Hide))
 
     End Sub
 

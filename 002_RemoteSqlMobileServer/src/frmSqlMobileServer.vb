@@ -358,6 +358,7 @@ Public Class frmSqlMobileServer
             Dim args As New EventArgs
             cmdConnect_Click(Me, args)
         End If
+        If bHideForm Then Me.BeginInvoke(New MethodInvoker(AddressOf Me.Hide))
 
 
     End Sub
