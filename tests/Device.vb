@@ -18,6 +18,7 @@ Public Class Device
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "device-" & Guid.NewGuid().ToString("N"))
     Public Program As Process
     Private ReadOnly mSettings As New Dictionary(Of String, String)
+    Private mPC As PC
 
     Public Sub New(ByVal part As String)
         Me.Part = part
@@ -27,6 +28,13 @@ Public Class Device
     Public ReadOnly Property Title() As String
         Get
             Return If(Part = "001", "SqlCE Server 1.0.0", "SqlMobile Server 1.0.0")
+        End Get
+    End Property
+
+    ''' <summary>The program's name: its folder in \Program Files, and its message boxes' title.</summary>
+    Public ReadOnly Property Name() As String
+        Get
+            Return If(Part = "001", "RemoteSqlCeServer", "RemoteSqlMobileServer")
         End Get
     End Property
 
@@ -46,6 +54,13 @@ Public Class Device
         Start(switches)
         Xunit.Assert.True(Screen.Wait_For(Title), "the main window did not show")
     End Sub
+
+    ''' <summary>Starts the program listening (-L) and connects to it as the PC.</summary>
+    Public Function Serve(ByVal ParamArray switches As String()) As PC
+        Start(New String() {"-L"}.Concat(switches).ToArray())
+        mPC = PC.Connect()
+        Return mPC
+    End Function
 
     Public Function Ended(Optional ByVal seconds As Integer = 15) As Boolean
         Return Program.WaitForExit(seconds * 1000)
@@ -81,6 +96,7 @@ Public Class Device
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        If mPC IsNot Nothing Then mPC.Dispose()
         [Stop]()
         Directory.Delete(Folder, True)
     End Sub

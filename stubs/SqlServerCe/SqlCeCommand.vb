@@ -52,9 +52,15 @@ Public Class SqlCeCommand
         End Try
     End Function
 
+    ''' <summary>The rows that the statement changed: SQLite's count goes unchanged across other statements.</summary>
     Public Function ExecuteNonQuery() As Integer
         Try
-            Return Prepare().ExecuteNonQuery()
+            Dim command As SqliteCommand = Prepare()
+            Using changes As New SqliteCommand("SELECT total_changes()", mConnection.Inner)
+                Dim before As Long = CLng(changes.ExecuteScalar())
+                command.ExecuteNonQuery()
+                Return CInt(CLng(changes.ExecuteScalar()) - before)
+            End Using
         Catch ex As Exception
             Throw SqlCeException.From(ex)
         End Try
