@@ -130,11 +130,14 @@ Public Class WindowTests
             Assert.True(Screen.Wait_For("Can't Connect"))
             Screen.Click("OK")
             Assert.True(Screen.Wait_For("Acting as a Client to 127.0.0.1"))
-            device.Stop()
-            device.Start("-C")
-            Assert.True(Screen.Wait_For(device.Name))
-            Screen.Click("OK")
-            Assert.True(device.Ended())
+            For Each sSwitch As String In {"-C", "-S"}
+                device.Stop()
+                device.Start_Shown(sSwitch)
+                If sSwitch = "-S" Then Screen.Click("Connect")
+                Assert.True(Screen.Wait_For(device.Name))
+                Screen.Click("OK")
+                Assert.True(device.Ended(), sSwitch)
+            Next
         End Using
     End Sub
 
