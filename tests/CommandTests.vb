@@ -14,7 +14,7 @@ Public Class CommandTests
         Assert.StartsWith("OPOK", pc.Ask("OPEN" & Shop))
         For Each sSql As String In {
                 "create table items (id INTEGER PRIMARY KEY AUTOINCREMENT, name nvarchar(20), price real, sold datetime)",
-                "create table shops (code int, town nvarchar(30))",
+                "create table shops (code int, town nvarchar(30), ref uniqueidentifier)",
                 "create unique index ix_town on shops (town)",
                 "insert into items (name, price, sold) values ('pen', 2.5, '2024-03-05 10:20:30')",
                 "insert into items (name, price, sold) values ('ink', 0.75, '2024-03-06 08:00:00')",
@@ -156,7 +156,7 @@ Public Class CommandTests
         Using device As New Device(part)
             Dim pc As PC = device.Serve()
             Open_Shop(device, pc)
-            Assert.Equal("FLSTid,3,0|name,130,20|price,4,0|sold,135,0|code,3,0|town,130,30|", pc.Ask("FLSTitems shops"))
+            Assert.Equal("FLSTid,3,0|name,130,20|price,4,0|sold,135,0|code,3,0|town,130,30|ref,72,0|", pc.Ask("FLSTitems shops"))
         End Using
     End Sub
 

@@ -476,7 +476,7 @@ Module modGeneral
                             Case "bit" : Y = 11
                             Case "tinyint" : Y = 17
                             Case "bigint" : Y = 20
-                            Case "unique identifier" : Y = 72
+                            Case "uniqueidentifier" : Y = 72
                             Case "binary" : Y = 128
                             Case "varbinary" : Y = 128
                             Case "image" : Y = 128
