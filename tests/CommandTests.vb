@@ -6,8 +6,9 @@ Public Class CommandTests
 
     Private Const Shop As String = "Data Source = \My Documents\shop.sdf"
 
-    ''' <summary>Makes and opens \My Documents\shop.sdf with two tables, an index and three items.</summary>
-    Private Shared Sub Open_Shop(ByVal device As Device, ByVal pc As PC)
+    ''' <summary>Starts the program and has it make and open \My Documents\shop.sdf, with two tables, an index and three items.</summary>
+    Private Shared Function Open_Shop(ByVal device As Device) As PC
+        Dim pc As PC = device.Serve()
         Directory.CreateDirectory(device.File_At("\My Documents"))
         Assert.Equal("SEPO", pc.Ask("SEPR|"))
         Assert.Equal("CROK", pc.Ask("CREA" & Shop))
@@ -21,13 +22,13 @@ Public Class CommandTests
                 "insert into items (name, price, sold) values ('pad', 4, null)"}
             Assert.StartsWith("SQLR", pc.Ask("EXEC" & sSql))
         Next
-    End Sub
+        Return pc
+    End Function
 
     <Theory, InlineData("001"), InlineData("002")>
     Public Sub SEPR_and_DATE_set_what_READ_sends(ByVal part As String)
         Using device As New Device(part)
-            Dim pc As PC = device.Serve()
-            Open_Shop(device, pc)
+            Dim pc As PC = Open_Shop(device)
             Assert.Equal("SEPO", pc.Ask("SEPR;"))
             Assert.Equal("DATO", pc.Ask("DATEyyyy-MM-dd"))
             Assert.Equal("HEDRname,NVarChar;sold,DateTime;", pc.Ask("READselect name, sold from items"))
@@ -44,8 +45,7 @@ Public Class CommandTests
             File.WriteAllText(device.File_At("\Skip\hidden.sdf"), "12345678SSCE Database")
             Directory.CreateDirectory(device.File_At("\Program Files\" & device.Name))
             File.WriteAllText(device.File_At("\Program Files\" & device.Name & "\ignore.txt"), "/Skip" & vbLf)
-            Dim pc As PC = device.Serve()
-            Open_Shop(device, pc)
+            Dim pc As PC = Open_Shop(device)
             Assert.Equal("DBAS/My Documents/old/legacy.sdf|2|/My Documents/shop.sdf|3|", pc.Ask("DBAS|"))
         End Using
     End Sub
@@ -63,8 +63,7 @@ Public Class CommandTests
     <Theory, InlineData("001"), InlineData("002")>
     Public Sub OPEN_answers_OPOK_with_the_tables_and_OPER_for_a_missing_file(ByVal part As String)
         Using device As New Device(part)
-            Dim pc As PC = device.Serve()
-            Open_Shop(device, pc)
+            Dim pc As PC = Open_Shop(device)
             Assert.Equal("OPOKitems,TABLE|shops,TABLE|", pc.Ask("OPEN" & Shop))
             Assert.StartsWith("OPER", pc.Ask("OPENData Source = \My Documents\missing.sdf"))
         End Using
@@ -73,8 +72,7 @@ Public Class CommandTests
     <Theory, InlineData("001"), InlineData("002")>
     Public Sub TABL_lists_the_tables_and_views(ByVal part As String)
         Using device As New Device(part)
-            Dim pc As PC = device.Serve()
-            Open_Shop(device, pc)
+            Dim pc As PC = Open_Shop(device)
             Assert.Equal("SQLR0", pc.Ask("EXECcreate view cheap as select * from items where price < 3"))
             Assert.Equal("TABLcheap,VIEW|items,TABLE|shops,TABLE|", pc.Ask("TABL"))
         End Using
@@ -83,8 +81,7 @@ Public Class CommandTests
     <Theory, InlineData("001"), InlineData("002")>
     Public Sub EXEC_answers_the_row_count_and_ERRS_with_the_message_for_bad_SQL(ByVal part As String)
         Using device As New Device(part)
-            Dim pc As PC = device.Serve()
-            Open_Shop(device, pc)
+            Dim pc As PC = Open_Shop(device)
             Assert.Equal("SQLR2", pc.Ask("EXECupdate items set price = 1 where price < 3"))
             Dim sError As String = pc.Ask("EXECupdate nowhere set x = 1")
             Assert.StartsWith("ERRS", sError)
@@ -95,8 +92,7 @@ Public Class CommandTests
     <Theory, InlineData("001"), InlineData("002")>
     Public Sub READ_sends_the_header_and_rows_until_EOFI(ByVal part As String)
         Using device As New Device(part)
-            Dim pc As PC = device.Serve()
-            Open_Shop(device, pc)
+            Dim pc As PC = Open_Shop(device)
             Assert.Equal("DATO", pc.Ask("DATEdd/MM/yyyy"))
             Assert.Equal("HEDRid,Int|name,NVarChar|price,Real|sold,DateTime|", pc.Ask("READselect * from items"))
             Assert.Equal("NEXT1|pen|2.5|05/03/2024|", pc.Reply())
@@ -109,8 +105,7 @@ Public Class CommandTests
     <Theory, InlineData("001"), InlineData("002")>
     Public Sub READ_stops_at_ENDS_and_at_MAXR_and_answers_ERRS_for_bad_SQL(ByVal part As String)
         Using device As New Device(part)
-            Dim pc As PC = device.Serve()
-            Open_Shop(device, pc)
+            Dim pc As PC = Open_Shop(device)
             pc.Ask("READselect name from items")
             Assert.Equal("NEXTpen|", pc.Reply())
             Assert.Equal("EOFI", pc.Ask("ENDS"))
@@ -126,8 +121,7 @@ Public Class CommandTests
     <Theory, InlineData("001"), InlineData("002")>
     Public Sub CNTR_answers_the_count(ByVal part As String)
         Using device As New Device(part)
-            Dim pc As PC = device.Serve()
-            Open_Shop(device, pc)
+            Dim pc As PC = Open_Shop(device)
             Assert.Equal("CNTR3", pc.Ask("CNTRselect count(*) as RecCount from items"))
         End Using
     End Sub
@@ -135,8 +129,7 @@ Public Class CommandTests
     <Theory, InlineData("001", "3"), InlineData("002", "int")>
     Public Sub FLDS_marks_the_identity_column_and_stops_at_ENDS(ByVal part As String, ByVal sIntType As String)
         Using device As New Device(part)
-            Dim pc As PC = device.Serve()
-            Open_Shop(device, pc)
+            Dim pc As PC = Open_Shop(device)
             Dim sId As String = pc.Ask("FLDSitems")
             Assert.StartsWith("FLDS||items|id|", sId)
             Assert.Contains("|" & sIntType & "|", sId)
@@ -154,8 +147,7 @@ Public Class CommandTests
     <Theory, InlineData("001"), InlineData("002")>
     Public Sub FLST_lists_name_type_and_length_for_two_tables(ByVal part As String)
         Using device As New Device(part)
-            Dim pc As PC = device.Serve()
-            Open_Shop(device, pc)
+            Dim pc As PC = Open_Shop(device)
             Assert.Equal("FLSTid,3,0|name,130,20|price,4,0|sold,135,0|code,3,0|town,130,30|ref,72,0|", pc.Ask("FLSTitems shops"))
         End Using
     End Sub
@@ -163,8 +155,7 @@ Public Class CommandTests
     <Theory, InlineData("001"), InlineData("002")>
     Public Sub INDX_sends_the_indexes_of_a_table(ByVal part As String)
         Using device As New Device(part)
-            Dim pc As PC = device.Serve()
-            Open_Shop(device, pc)
+            Dim pc As PC = Open_Shop(device)
             Dim sIndex As String() = pc.Ask("INDXshops").Split("|"c)
             Assert.Equal({"INDX", "", "shops", "", "", "ix_town", "False", "True"}, sIndex.Take(8))
             Assert.Equal("town", sIndex(17))
@@ -175,8 +166,7 @@ Public Class CommandTests
     <Theory, InlineData("001"), InlineData("002")>
     Public Sub CLRS_and_CLDB_close_the_rows_and_the_database(ByVal part As String)
         Using device As New Device(part)
-            Dim pc As PC = device.Serve()
-            Open_Shop(device, pc)
+            Dim pc As PC = Open_Shop(device)
             pc.Ask("READselect name from items")
             pc.Reply()
             Assert.Equal("EOFI", pc.Ask("ENDS"))
@@ -209,8 +199,7 @@ Public Class CommandTests
     <Theory, InlineData("001"), InlineData("002")>
     Public Sub KILL_deletes_the_database(ByVal part As String)
         Using device As New Device(part)
-            Dim pc As PC = device.Serve()
-            Open_Shop(device, pc)
+            Dim pc As PC = Open_Shop(device)
             Assert.Equal("KIOK", pc.Ask("KILL\My Documents\shop.sdf"))
             Assert.False(File.Exists(device.File_At("\My Documents\shop.sdf")))
         End Using
@@ -219,8 +208,7 @@ Public Class CommandTests
     <Theory, InlineData("001"), InlineData("002")>
     Public Sub INFO_sends_the_full_name_times_and_size(ByVal part As String)
         Using device As New Device(part)
-            Dim pc As PC = device.Serve()
-            Open_Shop(device, pc)
+            Dim pc As PC = Open_Shop(device)
             Dim sInfo As String() = pc.Ask("INFO\My Documents\shop.sdf").Split("|"c)
             Assert.Equal("INFO/My Documents/shop.sdf", sInfo(0))
             For i As Integer = 1 To 3

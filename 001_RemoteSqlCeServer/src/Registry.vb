@@ -29,6 +29,7 @@ Public Class Registry
                                                             ByVal ulOptions As Int32, ByVal samDesired As Int32, _
                                                             ByRef phkResult As Int32) As Int32
 
+    ' lpClass goes as a plain string: Mono fails to hand back a Nothing given for a VB string parameter.
     Private Declare Function RegCreateKeyExW Lib "Coredll.dll" (ByVal hKey As Int32, ByVal lpSubKey As String, _
                                                             ByVal lpReserved As Int32, <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpClass As String, _
                                                             ByVal dwOptions As Int32, ByVal samDesired As Int32, _

@@ -150,6 +150,7 @@ Public Class frmSqlCEServer
                         Sbuff = "DBAS"
                         Load_Ignored_Bases()
                         arrBases = New ArrayList()
+                        ' From "/": Mono refuses the "\/X" paths that Directory.GetDirectories("\") gives.
                         Search_For_Bases("/")
                         Add_Files_From_Root()
                         arrBases.Sort()

@@ -165,6 +165,7 @@ Public Class frmSqlMobileServer
                         Sbuff = "DBAS"
                         Load_Ignored_Bases()
                         arrBases = New ArrayList
+                        ' From "/": Mono refuses the "\/X" paths that Directory.GetDirectories("\") gives.
                         Search_For_Bases("/")
                         Add_Files_From_Root()
                         arrBases.Sort()

@@ -174,6 +174,7 @@ void *LocalAlloc(int flags, int bytes)
         char *p = mmap((void *)hint, size, PROT_READ | PROT_WRITE,
                        MAP_PRIVATE | MAP_ANONYMOUS | MAP_FIXED_NOREPLACE, -1, 0);
         if (p == MAP_FAILED) continue;
+        if ((uintptr_t)p + size > 0x80000000u) { munmap(p, size); continue; }   /* a kernel that took it as a hint */
         *(size_t *)p = size;
         return p + 16;
     }
