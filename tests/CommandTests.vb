@@ -66,6 +66,8 @@ Public Class CommandTests
             Dim pc As PC = Open_Shop(device)
             Assert.Equal("OPOKitems,TABLE|shops,TABLE|", pc.Ask("OPEN" & Shop))
             Assert.StartsWith("OPER", pc.Ask("OPENData Source = \My Documents\missing.sdf"))
+            Screen.Click("Exit")
+            Assert.True(device.Ended())
         End Using
     End Sub
 

@@ -442,6 +442,7 @@ Module modGeneral
 
             End If
         Catch ex As Exception
+            bOpened = True
             If TypeOf ex Is SqlCeException Then
                 Open_Data_Base = "OPER" & DisplaySQLCEErrors(DirectCast(ex, SqlCeException))
             Else
