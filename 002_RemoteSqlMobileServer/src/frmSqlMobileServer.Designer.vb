@@ -123,7 +123,7 @@ Partial Class frmSqlMobileServer
         '
         Me.cmdCancel.Location = New System.Drawing.Point(18, 148)
         Me.cmdCancel.Name = "cmdCancel"
-        Me.cmdCancel.Size = New System.Drawing.Size(72, 20)
+        Me.cmdCancel.Size = New System.Drawing.Size(72, 22)
         Me.cmdCancel.TabIndex = 5
         Me.cmdCancel.Text = "Cancel"
         '
@@ -131,7 +131,7 @@ Partial Class frmSqlMobileServer
         '
         Me.cmdOk.Location = New System.Drawing.Point(98, 148)
         Me.cmdOk.Name = "cmdOk"
-        Me.cmdOk.Size = New System.Drawing.Size(72, 20)
+        Me.cmdOk.Size = New System.Drawing.Size(72, 22)
         Me.cmdOk.TabIndex = 6
         Me.cmdOk.Text = "OK"
         '
@@ -184,7 +184,7 @@ Partial Class frmSqlMobileServer
         '
         Me.cmdExit.Location = New System.Drawing.Point(164, 128)
         Me.cmdExit.Name = "cmdExit"
-        Me.cmdExit.Size = New System.Drawing.Size(72, 20)
+        Me.cmdExit.Size = New System.Drawing.Size(72, 22)
         Me.cmdExit.TabIndex = 0
         Me.cmdExit.Text = "Exit"
         '
@@ -192,7 +192,7 @@ Partial Class frmSqlMobileServer
         '
         Me.cmdHide.Location = New System.Drawing.Point(84, 128)
         Me.cmdHide.Name = "cmdHide"
-        Me.cmdHide.Size = New System.Drawing.Size(72, 20)
+        Me.cmdHide.Size = New System.Drawing.Size(72, 22)
         Me.cmdHide.TabIndex = 1
         Me.cmdHide.Text = "Hide"
         '
@@ -200,7 +200,7 @@ Partial Class frmSqlMobileServer
         '
         Me.cmdConnect.Location = New System.Drawing.Point(4, 128)
         Me.cmdConnect.Name = "cmdConnect"
-        Me.cmdConnect.Size = New System.Drawing.Size(72, 20)
+        Me.cmdConnect.Size = New System.Drawing.Size(72, 22)
         Me.cmdConnect.TabIndex = 2
         Me.cmdConnect.Text = "Connect"
         '
@@ -208,7 +208,7 @@ Partial Class frmSqlMobileServer
         '
         Me.cmdSettings.Location = New System.Drawing.Point(4, 100)
         Me.cmdSettings.Name = "cmdSettings"
-        Me.cmdSettings.Size = New System.Drawing.Size(72, 20)
+        Me.cmdSettings.Size = New System.Drawing.Size(72, 22)
         Me.cmdSettings.TabIndex = 3
         Me.cmdSettings.Text = "Settings"
         '
