@@ -182,17 +182,20 @@ Public Class CommandTests
     Public Sub COMP_answers_the_bytes_saved_and_ERRS_for_a_file_that_is_not_a_database(ByVal part As String)
         Using device As New Device(part)
             Dim pc As PC = device.Serve()
-            Assert.Equal("CROK", pc.Ask("CREAData Source = \shop.sdf"))
-            Assert.StartsWith("OPOK", pc.Ask("OPENData Source = \shop.sdf"))
+            Directory.CreateDirectory(device.File_At("\My Documents"))
+            Assert.Equal("SEPO", pc.Ask("SEPR|"))
+            Assert.Equal("CROK", pc.Ask("CREAData Source = \My Documents\Shop.sdf"))
+            Assert.StartsWith("OPOK", pc.Ask("OPENData Source = \My Documents\Shop.sdf"))
             pc.Ask("EXECcreate table notes (body nvarchar(100))")
             pc.Ask("EXECwith recursive n(i) as (select 1 union all select i + 1 from n where i < 2000) " &
                    "insert into notes select 'note number ' || i from n")
             pc.Ask("EXECdelete from notes")
-            Dim sizeBefore As Long = New FileInfo(device.File_At("\shop.sdf")).Length
-            Dim sSaved As String = pc.Ask("COMP\shop.sdf")
-            Dim sizeAfter As Long = New FileInfo(device.File_At("\shop.sdf")).Length
+            Dim sizeBefore As Long = New FileInfo(device.File_At("\My Documents\Shop.sdf")).Length
+            Dim sSaved As String = pc.Ask("COMP\My Documents\Shop.sdf")
+            Dim sizeAfter As Long = New DirectoryInfo(device.File_At("\My Documents")).GetFiles("*.sdf").Single().Length
             Assert.True(sizeAfter < sizeBefore)
             Assert.Equal("COOK" & (sizeBefore - sizeAfter).ToString("#,##0") & " bytes saved by compact operation", sSaved)
+            Assert.Equal("OPOKnotes,TABLE|", pc.Ask("OPENData Source = \My Documents\Shop.sdf"))
             File.WriteAllText(device.File_At("\notes.sdf"), "not a database, only some text that is long enough")
             Assert.StartsWith("ERRS", pc.Ask("COMP\notes.sdf"))
         End Using

@@ -4,7 +4,7 @@ Imports Mono.Data.Sqlite
 
 ''' <summary>
 ''' A connection to a database file on the device. The Data Source is a device path: "\" and "/"
-''' separate folders and names match in any case. information_schema is an attached memory database
+''' separate folders. information_schema is an attached memory database
 ''' whose TABLES, COLUMNS and INDEXES are filled from SQLite before each query that names them.
 ''' </summary>
 Public Class SqlCeConnection
@@ -77,20 +77,9 @@ Public Class SqlCeConnection
         Return CStr(builder("Data Source"))
     End Function
 
-    ''' <summary>The file for a device path, each name matched in any case; names not found stay as given.</summary>
+    ''' <summary>The file for a device path, for SQLite, which takes "/" alone; the device matches its names in any case.</summary>
     Friend Shared Function Device_Path(ByVal sPath As String) As String
-        Dim sResult As String = "/"
-        For Each sName As String In sPath.Split("\"c, "/"c)
-            If sName = "" Then Continue For
-            Dim sFound As String = sName
-            If Directory.Exists(sResult) Then
-                For Each sEntry As String In Directory.GetFileSystemEntries(sResult)
-                    If String.Equals(Path.GetFileName(sEntry), sName, StringComparison.OrdinalIgnoreCase) Then sFound = Path.GetFileName(sEntry)
-                Next
-            End If
-            sResult = Path.Combine(sResult, sFound)
-        Next
-        Return sResult
+        Return sPath.Replace("\"c, "/"c)
     End Function
 
 #Region "information_schema"

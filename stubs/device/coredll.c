@@ -1,20 +1,27 @@
 /*
  * Stand-in for the Pocket PC's system library coredll, reached through P/Invoke (Declare and
  * DllImport marshal strings as UTF-8 char*). A registry kept in a text file inside the device
- * folder, local memory below 2 GB as on the 32-bit device, and plain stand-ins for the device
- * shell's windows and tray.
+ * folder, local memory below 2 GB as on the 32-bit device, file names that match in any case as
+ * on the device, and plain stand-ins for the device shell's windows and tray.
  *
  * Registry file (COREDLL_REGISTRY): one value a line, "key<TAB>name<TAB>type<TAB>hex bytes", the
  * key being the root in hex and the lower-cased path, for example "80000002\software\x".
  */
 #define _GNU_SOURCE
 #include <ctype.h>
+#include <dirent.h>
+#include <dlfcn.h>
+#include <fcntl.h>
+#include <limits.h>
+#include <stdarg.h>
 #include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
 #include <strings.h>
+#include <unistd.h>
 #include <sys/mman.h>
+#include <sys/stat.h>
 
 #define ERROR_FILE_NOT_FOUND 2
 #define ERROR_INVALID_HANDLE 6
@@ -205,3 +212,65 @@ int Shell_NotifyIcon(int message, void *data) { return 1; }
 void *FindWindow(const char *cls, const char *title) { return NULL; }
 int SetForegroundWindow(void *hwnd) { return hwnd != NULL; }
 int SendMessageW(void *hwnd, int msg, int wparam, int lparam) { return 0; }
+
+/*
+ * The device's file names match in any case. The run script preloads this library, so that the C
+ * library's path calls that Mono and SQLite make come here first. A path that exists as written is
+ * passed on untouched; otherwise each name is matched in any case against its folder's entries, and
+ * a name with no match stays as written, so that a new file or folder gets the name asked for.
+ */
+static const char *device_path(const char *path, char *out)
+{
+    struct stat st;
+    size_t n = 0;
+    if (!path || !*path || strlen(path) >= PATH_MAX || !fstatat(AT_FDCWD, path, &st, AT_SYMLINK_NOFOLLOW)) return path;
+    for (const char *p = path; *p; ) {
+        size_t len = *p == '/' ? 1 : strcspn(p, "/");
+        memcpy(out + n, p, len);
+        out[n + len] = 0;
+        if (*p != '/' && fstatat(AT_FDCWD, out, &st, AT_SYMLINK_NOFOLLOW)) {
+            out[n] = 0;
+            int fd = openat(AT_FDCWD, n ? out : ".", O_RDONLY | O_DIRECTORY);
+            DIR *dir = fd < 0 ? NULL : fdopendir(fd);
+            struct dirent *entry;
+            memcpy(out + n, p, len);
+            while (dir && (entry = readdir(dir)))
+                if (strlen(entry->d_name) == len && !strncasecmp(entry->d_name, p, len)) { memcpy(out + n, entry->d_name, len); break; }
+            if (dir) closedir(dir); else if (fd >= 0) close(fd);
+        }
+        n += len;
+        p += len;
+    }
+    return out;
+}
+
+#define NEXT(name) static __typeof__(name) *next; char device[PATH_MAX]; \
+    if (!next) next = (__typeof__(name) *)dlsym(RTLD_NEXT, #name)
+#define PATH_CALL(type, name, params, ...) type name params { NEXT(name); return next(__VA_ARGS__); }
+
+#define OPEN_CALL(name) int name(const char *path, int flags, ...) \
+{ \
+    va_list args; \
+    mode_t mode = 0; \
+    NEXT(name); \
+    if (__OPEN_NEEDS_MODE(flags)) { va_start(args, flags); mode = va_arg(args, int); va_end(args); } \
+    return next(device_path(path, device), flags, mode); \
+}
+
+OPEN_CALL(open)
+OPEN_CALL(open64)
+PATH_CALL(int, stat, (const char *path, struct stat *st), device_path(path, device), st)
+PATH_CALL(int, stat64, (const char *path, struct stat64 *st), device_path(path, device), st)
+PATH_CALL(int, lstat, (const char *path, struct stat *st), device_path(path, device), st)
+PATH_CALL(int, lstat64, (const char *path, struct stat64 *st), device_path(path, device), st)
+PATH_CALL(int, access, (const char *path, int mode), device_path(path, device), mode)
+PATH_CALL(int, unlink, (const char *path), device_path(path, device))
+PATH_CALL(int, mkdir, (const char *path, mode_t mode), device_path(path, device), mode)
+PATH_CALL(DIR *, opendir, (const char *path), device_path(path, device))
+
+int link(const char *from, const char *to)
+{
+    char device_to[PATH_MAX];
+    NEXT(link);
+    return next(device_path(from, device), device_path(to, device_to));
+}
