@@ -47,6 +47,13 @@ Public Class Device
         Dim info As New ProcessStartInfo(Path.Combine(Top, "stubs/device/run"), """" & Folder & """ " & Part & " " & String.Join(" ", switches))
         info.UseShellExecute = False
         Program = Process.Start(info)
+        ' Now and then Mono cannot open the X display at a start, with or without the stand-ins ("Could
+        ' not open display"), and the program ends before it makes its window: it is started again then.
+        Dim until As Date = Now.AddSeconds(30)
+        Do Until Program.HasExited OrElse Screen.Made(Title) OrElse Now > until
+            Thread.Sleep(200)
+        Loop
+        If Program.HasExited AndAlso Program.ExitCode <> 0 AndAlso Not Screen.Made(Title) Then Program = Process.Start(info)
     End Sub
 
     ''' <summary>Starts the program and waits for its main window.</summary>
@@ -191,6 +198,11 @@ Public Module Screen
     ''' <summary>Whether a window or control with this text is on screen.</summary>
     Public Function Shown(ByVal sName As String) As Boolean
         Return Xdotool("search --onlyvisible --name " & Pattern(sName)).Trim() <> ""
+    End Function
+
+    ''' <summary>Whether a window with this text exists, shown or hidden.</summary>
+    Public Function Made(ByVal sName As String) As Boolean
+        Return Xdotool("search --name " & Pattern(sName)).Trim() <> ""
     End Function
 
     Public Function Wait_For(ByVal sName As String, Optional ByVal seconds As Integer = 30) As Boolean
