@@ -53,7 +53,7 @@ Public Class Device
         Do Until Program.HasExited OrElse Screen.Made(Title) OrElse Now > until
             Thread.Sleep(200)
         Loop
-        If Program.HasExited AndAlso Program.ExitCode <> 0 AndAlso Not Screen.Made(Title) Then Program = Process.Start(info)
+        If Program.HasExited AndAlso Program.ExitCode <> 0 Then Program = Process.Start(info)
     End Sub
 
     ''' <summary>Starts the program and waits for its main window.</summary>
