@@ -153,6 +153,18 @@ Public Class PC
         mClient.GetStream().Write(data, 0, data.Length)
     End Sub
 
+    ''' <summary>Sends the start of a command, without its ~.</summary>
+    Public Sub Send_Unfinished(ByVal sText As String)
+        Dim data As Byte() = Encoding.UTF8.GetBytes(sText)
+        mClient.GetStream().Write(data, 0, data.Length)
+    End Sub
+
+    ''' <summary>Ends the connection; with bReset, by a reset rather than an orderly close.</summary>
+    Public Sub Drop(ByVal bReset As Boolean)
+        If bReset Then mClient.LingerState = New LingerOption(True, 0)
+        mClient.Close()
+    End Sub
+
     ''' <summary>The next reply without its ~; Nothing once the program has closed the connection.</summary>
     Public Function Reply() As String
         Dim buffer(65535) As Byte

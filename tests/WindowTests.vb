@@ -77,14 +77,37 @@ Public Class WindowTests
     End Sub
 
     <Theory, InlineData("001"), InlineData("002")>
-    Public Sub Listen_button_waits_for_the_PC_and_serves_it(ByVal part As String)
+    Public Sub Listen_button_waits_for_the_PC_and_serves_it_and_again_after_it_closed(ByVal part As String)
         Using device As New Device(part)
             device.Write_Setting("Role", "Server")
             device.Start_Shown()
             Screen.Click("Listen")
             Using pc As PC = PC.Connect()
                 Assert.Equal("SEPO", pc.Ask("SEPR|"))
+                Assert.Equal("CLOK", pc.Ask("CLOS"))
             End Using
+            Screen.Click("OK")
+            Screen.Click("Listen")
+            Using pc As PC = PC.Connect()
+                Assert.Equal("SEPO", pc.Ask("SEPR|"))
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>A command cut off by the connection's end (or, after DBAS, by a reset) is dropped, and -L ends the session.</summary>
+    <Theory, InlineData("001", False), InlineData("001", True), InlineData("002", False), InlineData("002", True)>
+    Public Sub A_connection_lost_in_the_middle_of_a_command_ends_the_session(ByVal part As String, ByVal bReset As Boolean)
+        Using device As New Device(part)
+            Dim pc As PC = device.Serve()
+            If bReset Then Assert.StartsWith("DBAS", pc.Ask("DBAS|"))
+            pc.Send_Unfinished("TABL")
+            Threading.Thread.Sleep(1000)
+            pc.Drop(bReset)
+            Dim until As Date = Now.AddSeconds(15)
+            Do While Screen.Made(device.Title) AndAlso Now < until
+                Threading.Thread.Sleep(200)
+            Loop
+            Assert.False(Screen.Made(device.Title))
         End Using
     End Sub
 

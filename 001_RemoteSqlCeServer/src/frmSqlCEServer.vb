@@ -59,6 +59,8 @@ Public Class frmSqlCEServer
             Me.lstprogress.Items.Add(Format(Now, "HH:mm:ss:") & ">Listening...")
             Application.DoEvents()
             Client = Listener.Accept
+            'One PC at a time: the port is free again for the next Listen
+            Listener.Close()
             Client.Blocking = True
             Timer1.Enabled = False
             Me.lstprogress.Items.Add(Format(Now, "HH:mm:ss:") & ">Connected")

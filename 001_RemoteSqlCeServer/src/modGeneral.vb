@@ -150,7 +150,10 @@ Module modGeneral
                     byteRead = 5
                     Exit Do
                 End If
+                byteRead = 0
             End Try
+            'nothing read: the connection is closed or lost, so the command is dropped
+            If byteRead = 0 Then result = ""
             result &= System.Text.Encoding.Default.GetString(data, 0, byteRead)
         Loop While Not IsValidResponse(result)
 

@@ -86,6 +86,8 @@ Public Class frmSqlMobileServer
             Add_To_Listbox(Format(Now, "HH:mm:ss:") & ">Listening...")
             Application.DoEvents()
             Client = Listener.Accept()
+            'One PC at a time: the port is free again for the next Listen
+            Listener.Close()
             Client.Blocking = True
             Timer1.Enabled = False
             Add_To_Listbox(Format(Now, "HH:mm:ss:") & ">Connected")

@@ -117,7 +117,10 @@ Module modGeneral
                     Data = 5
                     Exit Do
                 End If
+                Data = 0
             End Try
+            'nothing read: the connection is closed or lost, so the command is dropped
+            If Data = 0 Then result = ""
             'convert the data into a readable string
             result = result & System.Text.Encoding.Default.GetString(Buffer, 0, Data)
         Loop Until IsValidResponse(result)
