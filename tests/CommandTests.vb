@@ -15,7 +15,7 @@ Public Class CommandTests
         Assert.StartsWith("OPOK", pc.Ask("OPEN" & Shop))
         For Each sSql As String In {
                 "create table items (id INTEGER PRIMARY KEY AUTOINCREMENT, name nvarchar(20), price real, sold datetime)",
-                "create table shops (code int, town nvarchar(30), ref uniqueidentifier)",
+                "create table shops (code int default 7, town nvarchar(30), ref uniqueidentifier)",
                 "create unique index ix_town on shops (town)",
                 "insert into items (name, price, sold) values ('pen', 2.5, '2024-03-05 10:20:30')",
                 "insert into items (name, price, sold) values ('ink', 0.75, '2024-03-06 08:00:00')",
@@ -135,12 +135,12 @@ Public Class CommandTests
             Dim sId As String = pc.Ask("FLDSitems")
             Assert.StartsWith("FLDS||items|id|", sId)
             Assert.Contains("|" & sIntType & "|", sId)
-            Assert.EndsWith("|1|0|1||", sId)
+            Assert.EndsWith("|1|1|1||", sId)
             Assert.EndsWith("|0|0|0||", pc.Ask("NEXT"))
             Assert.StartsWith("FLDS||items|price|", pc.Ask("NEXT"))
             Assert.StartsWith("FLDS||items|sold|", pc.Ask("NEXT"))
             Assert.Equal("ENDF", pc.Ask("NEXT"))
-            pc.Ask("FLDSitems")
+            Assert.EndsWith("|0|0|0|7|", pc.Ask("FLDSshops"))
             pc.Send("ENDS")
             Assert.Equal("SEPO", pc.Ask("SEPR|"))
         End Using

@@ -610,14 +610,16 @@ Module modGeneral
                 strResult = ""
                 For Each dc In dt.Columns
                     If dc.ColumnName = "ColumnName" And (dr(dc).ToString = sFld) Then
+                        ' Seed, step and default are the column's own: its information_schema row,
+                        ' where Get_Field_Names' drSqlResult stands.
                         If dr("IsAutoIncrement").ToString = "True" Then
-                            strResult = "1" & strSepchar & CStr(dc.AutoIncrementSeed) & strSepchar & _
-                               CStr(dc.AutoIncrementStep) & strSepchar
+                            strResult = "1" & strSepchar & drSqlResult("AUTOINC_SEED") & strSepchar & _
+                               drSqlResult("AUTOINC_INCREMENT") & strSepchar
                         Else
                             strResult = "0|0|0|"
                             strResult = "0" & strSepchar & "0" & strSepchar & "0" & strSepchar
                         End If
-                        strResult &= dc.DefaultValue & strSepchar
+                        strResult &= drSqlResult("COLUMN_DEFAULT") & strSepchar
                         drSqlResult1.Close()
                         drSqlResult1 = Nothing
                         dt = Nothing

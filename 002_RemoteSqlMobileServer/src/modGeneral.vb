@@ -525,13 +525,15 @@ Module modGeneral
                 s = ""
                 For Each col In tableSchema.Columns
                     If col.ColumnName = "ColumnName" And row(col).ToString = sFld Then
+                        ' Seed, step and default are the column's own: its information_schema row,
+                        ' where Get_Field_Names' drSqlResult stands.
                         If row("IsAutoIncrement").ToString = "True" Then
-                            strIDCol = "1" & strSepchar & col.AutoIncrementSeed & strSepchar & col.AutoIncrementStep & strSepchar
+                            strIDCol = "1" & strSepchar & drSqlResult("AUTOINC_SEED").ToString & strSepchar & drSqlResult("AUTOINC_INCREMENT").ToString & strSepchar
                         Else
                             strIDCol = "0|0|0|"
                             strIDCol = "0" & strSepchar & "0" & strSepchar & "0" & strSepchar
                         End If
-                        strIDCol &= col.DefaultValue.ToString & strSepchar
+                        strIDCol &= drSqlResult("COLUMN_DEFAULT").ToString & strSepchar
                         drSqlResult1.Close()
                         drSqlResult1 = Nothing
                         tableSchema = Nothing

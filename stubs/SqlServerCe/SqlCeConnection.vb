@@ -100,7 +100,8 @@ Public Class SqlCeConnection
         DataTypeColumn & ", TYPE_GUID uniqueidentifier, CHARACTER_MAXIMUM_LENGTH int, CHARACTER_OCTET_LENGTH int, " &
         "NUMERIC_PRECISION smallint, NUMERIC_SCALE smallint, DATETIME_PRECISION int, CHARACTER_SET_CATALOG nvarchar, " &
         "CHARACTER_SET_SCHEMA nvarchar, CHARACTER_SET_NAME nvarchar, COLLATION_CATALOG nvarchar, COLLATION_SCHEMA nvarchar, " &
-        "COLLATION_NAME nvarchar, DOMAIN_CATALOG nvarchar, DOMAIN_SCHEMA nvarchar, DOMAIN_NAME nvarchar, DESCRIPTION nvarchar);" &
+        "COLLATION_NAME nvarchar, DOMAIN_CATALOG nvarchar, DOMAIN_SCHEMA nvarchar, DOMAIN_NAME nvarchar, DESCRIPTION nvarchar, " &
+        "AUTOINC_SEED bigint, AUTOINC_INCREMENT bigint);" &
         "CREATE TABLE information_schema.INDEXES (TABLE_CATALOG nvarchar, TABLE_SCHEMA nvarchar, " &
         "TABLE_NAME nvarchar COLLATE NOCASE, INDEX_CATALOG nvarchar, INDEX_SCHEMA nvarchar, INDEX_NAME nvarchar, " &
         "PRIMARY_KEY bit, [UNIQUE] bit, CLUSTERED bit, TYPE smallint, FILL_FACTOR int, INITIAL_SIZE int, NULLS int, " &
@@ -111,21 +112,24 @@ Public Class SqlCeConnection
     ''' <summary>Fills information_schema afresh from the database's own catalogue.</summary>
     Friend Sub Refresh_Information_Schema()
         Execute("DELETE FROM information_schema.TABLES; DELETE FROM information_schema.COLUMNS; DELETE FROM information_schema.INDEXES")
-        For Each table As Object() In Query("SELECT name, type FROM main.sqlite_master WHERE type IN ('table', 'view') AND name NOT LIKE 'sqlite\_%' ESCAPE '\' ORDER BY name")
+        For Each table As Object() In Query("SELECT name, type, sql FROM main.sqlite_master WHERE type IN ('table', 'view') AND name NOT LIKE 'sqlite\_%' ESCAPE '\' ORDER BY name")
             Dim sTable As String = CStr(table(0))
             Execute("INSERT INTO information_schema.TABLES (TABLE_NAME, TABLE_TYPE) VALUES (@p0, @p1)", sTable, UCase(CStr(table(1))))
+            ' SQLite's AUTOINCREMENT key counts from 1 by 1.
+            Dim bAutoIncrement As Boolean = System.Text.RegularExpressions.Regex.IsMatch(CStr(table(2)), "\bAUTOINCREMENT\b", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
             For Each col As Object() In Query("SELECT cid, name, type, ""notnull"", dflt_value, pk FROM pragma_table_info(@p0)", sTable)
                 Dim sType As String = Base_Type(CStr(col(2)))
                 Dim sizes As String() = Type_Sizes(CStr(col(2)))
                 Dim length As Object = DBNull.Value
                 If sizes.Length = 1 AndAlso Array.IndexOf(New String() {"nchar", "nvarchar", "binary", "varbinary"}, sType) >= 0 Then length = CInt(sizes(0))
                 Execute("INSERT INTO information_schema.COLUMNS (TABLE_NAME, COLUMN_NAME, ORDINAL_POSITION, COLUMN_HASDEFAULT, " &
-                        "COLUMN_DEFAULT, IS_NULLABLE, DATA_TYPE, CHARACTER_MAXIMUM_LENGTH, NUMERIC_PRECISION, NUMERIC_SCALE) " &
-                        "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9)",
+                        "COLUMN_DEFAULT, IS_NULLABLE, DATA_TYPE, CHARACTER_MAXIMUM_LENGTH, NUMERIC_PRECISION, NUMERIC_SCALE, AUTOINC_SEED, AUTOINC_INCREMENT) " &
+                        "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p10)",
                         sTable, col(1), CInt(col(0)) + 1, Not IsDBNull(col(4)), col(4),
                         If(CLng(col(3)) <> 0 OrElse CLng(col(5)) <> 0, "NO", "YES"), Data_Type(sType), length,
                         If(sizes.Length > 0 AndAlso sType = "numeric", sizes(0), DBNull.Value),
-                        If(sizes.Length > 1 AndAlso sType = "numeric", sizes(1), DBNull.Value))
+                        If(sizes.Length > 1 AndAlso sType = "numeric", sizes(1), DBNull.Value),
+                        If(bAutoIncrement AndAlso CLng(col(5)) = 1, 1, DBNull.Value))
             Next
             For Each index As Object() In Query("SELECT name, [unique], origin FROM pragma_index_list(@p0)", sTable)
                 For Each col As Object() In Query("SELECT seqno, name, [desc] FROM pragma_index_xinfo(@p0) WHERE key", index(0))
