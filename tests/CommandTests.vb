@@ -196,6 +196,7 @@ Public Class CommandTests
             Assert.True(sizeAfter < sizeBefore)
             Assert.Equal("COOK" & (sizeBefore - sizeAfter).ToString("#,##0") & " bytes saved by compact operation", sSaved)
             Assert.Equal("OPOKnotes,TABLE|", pc.Ask("OPENData Source = \My Documents\Shop.sdf"))
+            Assert.True(File.Exists(device.File_At("\My Documents\Shop.sdf")), "the name keeps its case")
             File.WriteAllText(device.File_At("\notes.sdf"), "not a database, only some text that is long enough")
             Assert.StartsWith("ERRS", pc.Ask("COMP\notes.sdf"))
         End Using

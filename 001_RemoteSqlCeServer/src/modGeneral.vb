@@ -224,9 +224,9 @@ Module modGeneral
         Dim FileSize1 As Integer
         Dim FileSize2 As Integer
 
-        sBase = LCase(Rbuff)
+        sBase = Rbuff
 
-        compressDbName = Replace(sBase, ".sdf", ".sdf.tmp")
+        compressDbName = Replace(sBase, ".sdf", ".sdf.tmp", Compare:=CompareMethod.Text)
 
         inode = InStr(Rbuff, ";")
         If inode Then
@@ -272,8 +272,12 @@ Module modGeneral
             SendData("COOK" & Format((FileSize1 - FileSize2), "###,###,##0") & " bytes saved by compact operation")
 
         Catch exp As SqlCeException
+            engine.Dispose()
             Sbuff = "ERRS" & Get_Sql_Errors(exp)
             SendData(Sbuff)
+        Catch exp As IOException
+            SendData("COERUnable to put the compacted database in place, it is kept as " & sTempFile & _
+                " - Error was " & exp.Message)
         End Try
 
     End Sub

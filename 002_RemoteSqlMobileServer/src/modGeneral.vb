@@ -186,8 +186,7 @@ Module modGeneral
 
         Dim sTempFile, sTopLine As String
         sTopLine = Rbuff
-        sTopLine = LCase(sTopLine)
-        sTempFile = Replace(sTopLine, ".sdf", ".sdf.tmp")
+        sTempFile = Replace(sTopLine, ".sdf", ".sdf.tmp", Compare:=CompareMethod.Text)
 
         Dim pos, pData As Long, qData As String, i As Integer
         Dim sFullName As String
@@ -225,8 +224,11 @@ Module modGeneral
             pos = strInfoFile.Length
             SendData("COOK" & Format(pData - pos, "###,###,##0") & " bytes saved by compact operation")
         Catch ex As SqlCeException
+            mySqlCeEng.Dispose()
             Sbuff = "ERRS" & Get_Sql_Errors(ex)
             SendData(Sbuff)
+        Catch ex As IOException
+            SendData("COERUnable to put the compacted database in place, it is kept as " & qData & " - Error was " & ex.Message)
         End Try
     End Sub
     Public Sub Kill_Dbase()
