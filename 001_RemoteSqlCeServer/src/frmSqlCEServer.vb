@@ -28,14 +28,14 @@ Public Class frmSqlCEServer
             Else
                 obj = IPAddress.Parse(Remote_Server)
             End If
-            sb1.Text = "Connecting to " & Remote_Server & " on " & CStr(Remote_Port)
+            On_Window(Sub() sb1.Text = "Connecting to " & Remote_Server & " on " & CStr(Remote_Port))
             Application.DoEvents()
             Client.Blocking = True
             Client.Connect(New IPEndPoint(obj.Address, Remote_Port))
-            Timer1.Enabled = False
-            Me.lstprogress.Items.Add(Format(Now, "HH:mm:ss:") & ">Connected")
-            sb1.Text = "Connected"
-            Me.cmdConnect.Text = "Disconnect"
+            On_Window(Sub() Timer1.Enabled = False)
+            On_Window(Sub() Me.lstprogress.Items.Add(Format(Now, "HH:mm:ss:") & ">Connected"))
+            On_Window(Sub() sb1.Text = "Connected")
+            On_Window(Sub() Me.cmdConnect.Text = "Disconnect")
             Application.DoEvents()
         Catch e As Exception
             MsgBox(e.Message)
@@ -55,17 +55,17 @@ Public Class frmSqlCEServer
             Listener.Blocking = True
             Listener.Bind(oIP)
             Listener.Listen(0)
-            sb1.Text = "Listening for connection on " & CStr(Remote_Port)
-            Me.lstprogress.Items.Add(Format(Now, "HH:mm:ss:") & ">Listening...")
+            On_Window(Sub() sb1.Text = "Listening for connection on " & CStr(Remote_Port))
+            On_Window(Sub() Me.lstprogress.Items.Add(Format(Now, "HH:mm:ss:") & ">Listening..."))
             Application.DoEvents()
             Client = Listener.Accept
             'One PC at a time: the port is free again for the next Listen
             Listener.Close()
             Client.Blocking = True
-            Timer1.Enabled = False
-            Me.lstprogress.Items.Add(Format(Now, "HH:mm:ss:") & ">Connected")
-            sb1.Text = "Connected"
-            cmdConnect.Text = "Disconnect"
+            On_Window(Sub() Timer1.Enabled = False)
+            On_Window(Sub() Me.lstprogress.Items.Add(Format(Now, "HH:mm:ss:") & ">Connected"))
+            On_Window(Sub() sb1.Text = "Connected")
+            On_Window(Sub() cmdConnect.Text = "Disconnect")
             Application.DoEvents()
         Catch e As Exception
             MsgBox(e.Message)
@@ -164,7 +164,7 @@ Public Class frmSqlCEServer
 
                         bFullyConnected = True
 
-                        cmdSettings.Enabled = False
+                        On_Window(Sub() cmdSettings.Enabled = False)
                         SendData(Sbuff)
 
                     Case "TABL"  'Get tables and views from the dBase
@@ -216,37 +216,37 @@ Public Class frmSqlCEServer
         If bExit Then Exit Sub
         bFullyConnected = False
         'The PC wants to close the connection
-        cmdSettings.Enabled = True
+        On_Window(Sub() cmdSettings.Enabled = True)
         Select Case strFunc
             Case "****" 'PC Requested close down
                 Try
                     If bClient Then
-                        cmdConnect.Text = "Connect"
+                        On_Window(Sub() cmdConnect.Text = "Connect")
                     Else
-                        cmdConnect.Text = "Listen"
+                        On_Window(Sub() cmdConnect.Text = "Listen")
                     End If
                 Catch e As Exception
                 End Try
                 Try
-                    Me.lstprogress.Items.Add(Format(Now, "HH:mm:ss:") & ">Can't connect")
+                    On_Window(Sub() Me.lstprogress.Items.Add(Format(Now, "HH:mm:ss:") & ">Can't connect"))
                 Catch e As Exception
                 End Try
                 If bListen_And_End Or bConnect_And_End Then
-                    CloseDown()
+                    On_Window(AddressOf CloseDown)
                     Exit Sub
                 Else
                     If Not bFailSilently Then
                         MsgBox("Unable to connect - Please ensure PC Server is running and listening on port " & CStr(Remote_Port), MsgBoxStyle.Information, "Can't Connect")
                     Else
-                        CloseDown()
+                        On_Window(AddressOf CloseDown)
                         Exit Sub
                     End If
                 End If
                 Try
                     If bClient Then
-                        sb1.Text = "Acting as a Client to " & Remote_Server
+                        On_Window(Sub() sb1.Text = "Acting as a Client to " & Remote_Server)
                     Else
-                        sb1.Text = "Acting as a Server "
+                        On_Window(Sub() sb1.Text = "Acting as a Server ")
                     End If
                 Catch
                 End Try
@@ -255,13 +255,13 @@ Public Class frmSqlCEServer
             Case "CLOS" 'Client wishes to close connections
                 Close_It()
                 If bQuitOnDisconnect Then
-                    CloseDown()
+                    On_Window(AddressOf CloseDown)
                 End If
 
             Case "CLDB" 'Client wishes to close current database connection
 
             Case Else ' Something went wrong - so close everything down
-                If bListen_And_End Or bConnect_And_End Or bQuitOnDisconnect Then CloseDown()
+                If bListen_And_End Or bConnect_And_End Or bQuitOnDisconnect Then On_Window(AddressOf CloseDown)
                 Close_It()
         End Select
         Application.DoEvents()
@@ -278,11 +278,11 @@ Public Class frmSqlCEServer
         Try
             Try
                 If bClient Then
-                    Me.cmdConnect.Text = "Connect"
+                    On_Window(Sub() Me.cmdConnect.Text = "Connect")
                 Else
-                    Me.cmdConnect.Text = "Listen"
+                    On_Window(Sub() Me.cmdConnect.Text = "Listen")
                 End If
-                lstprogress.Items.Add(Format(Now, "HH:mm:ss:") & ">Lost connection")
+                On_Window(Sub() lstprogress.Items.Add(Format(Now, "HH:mm:ss:") & ">Lost connection"))
             Catch e As Exception
             End Try
         Catch
@@ -294,26 +294,38 @@ Public Class frmSqlCEServer
         If Not bFailSilently Then
             MsgBox("Lost connection with host!" & vbCrLf & "Please re-establish the connection.", MsgBoxStyle.Information, "Lost Connection")
         Else
-            CloseDown()
+            On_Window(AddressOf CloseDown)
         End If
         Application.DoEvents()
         System.Threading.Thread.Sleep(500)
-        Me.Refresh()
+        On_Window(AddressOf Me.Refresh)
         Try
             If wkRole = "Client" Then
                 bClient = True
-                rbClient.Checked = True
-                sb1.Text = "Acting as a Client to " & Remote_Server
+                On_Window(Sub() rbClient.Checked = True)
+                On_Window(Sub() sb1.Text = "Acting as a Client to " & Remote_Server)
             Else
-                rbClient.Checked = False
+                On_Window(Sub() rbClient.Checked = False)
                 bClient = False
-                sb1.Text = "Acting as a Server"
+                On_Window(Sub() sb1.Text = "Acting as a Server")
             End If
         Catch e As Exception
         End Try
 
         Application.DoEvents()
         System.Threading.Thread.Sleep(500)
+    End Sub
+
+    'The connection thread changes the window through here, on the window's own thread
+    Private Sub On_Window(ByVal change As MethodInvoker)
+        Try
+            If Me.InvokeRequired Then
+                Me.Invoke(change)
+            Else
+                change()
+            End If
+        Catch e As Exception
+        End Try
     End Sub
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
