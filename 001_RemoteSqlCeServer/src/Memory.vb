@@ -216,9 +216,9 @@ Public Class Memory
             'tool tip
             ToolTipChar = Tooltip.ToCharArray
             ' The tooltip characters go immediately after the structure's fields, inside the
-            ' reserved area; the zero-filled buffer leaves shorter text terminated.
+            ' reserved area; at most 63 go, so the zero-filled buffer leaves the text terminated.
             Dim ToolTipPointer As New IntPtr(pTooltipIcon.ToInt32 + Marshal.SizeOf(tooltipIcon))
-            Marshal.Copy(ToolTipChar, 0, ToolTipPointer, ToolTipChar.Length)
+            Marshal.Copy(ToolTipChar, 0, ToolTipPointer, Math.Min(ToolTipChar.Length, 63))
 
             If (Not (Shell_NotifyIcon(TrayConstants.NIM_ADD, pTooltipIcon))) Then
                 Dim lastError As Integer = Marshal.GetLastWin32Error()

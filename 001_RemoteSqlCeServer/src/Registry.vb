@@ -82,11 +82,12 @@ Public Class Registry
         Dim Result As Integer
         Dim blnResult As Boolean
         Dim intExistingKey As KeyDisposition = 0
-        ' Creates the key under HKEY_LOCAL_MACHINE if it is absent, then reopens it with
-        ' KEY_ALL_ACCESS into the same variable, and that handle is the one used for the write.
+        ' Creates the key under HKEY_LOCAL_MACHINE if it is absent and closes that handle, then
+        ' reopens it with KEY_ALL_ACCESS, and that handle is the one used for the write.
         intHkey = Registry.CreateKey(Registry.RootKey.HKEY_LOCAL_MACHINE, sKey, Nothing, intExistingKey)
+        CloseKey(intHkey)
         Result = RegOpenKeyExW(RootKey.HKEY_LOCAL_MACHINE, sKey, 0, KEY_ALL_ACCESS, intHkey)
-        Result = CType(SetValueString(intHkey, Sitem, sKeyValue), Integer)
+        blnResult = SetValueString(intHkey, Sitem, sKeyValue)
         CloseKey(intHkey)
         Return blnResult
     End Function
@@ -101,8 +102,9 @@ Public Class Registry
         Dim blnResult As Boolean
         Dim intExistingKey As KeyDisposition = 0
         intHkey = Registry.CreateKey(Registry.RootKey.HKEY_CURRENT_USER, sKey, Nothing, intExistingKey)
+        CloseKey(intHkey)
         Result = RegOpenKeyExW(RootKey.HKEY_CURRENT_USER, sKey, 0, KEY_ALL_ACCESS, intHkey)
-        Result = CType(SetValueString(intHkey, Sitem, sKeyValue), Integer)
+        blnResult = SetValueString(intHkey, Sitem, sKeyValue)
         CloseKey(intHkey)
         Return blnResult
     End Function
