@@ -101,7 +101,7 @@ Public Class frmSqlCEServer
 
                     Case "MAXR"  'Maximum number of records to return
                         Try
-                            iMaxRecs = CInt(Val(Rbuff))
+                            iMaxRecs = CInt(Rbuff)
                         Catch
                             iMaxRecs = 0
                             If Mid(Rbuff, 1, 5) = "0READ" Then
@@ -502,6 +502,7 @@ Public Class frmSqlCEServer
             Catch ex As Exception
             End Try
             Application.DoEvents()
+            iTries = 0
             'PC Initiates connection and then sends the processing function to be carried out.
             If bClient Then 'We are connecting to a PC running in server mode
                 thdTCP = New Thread(AddressOf Connect_To_Server)

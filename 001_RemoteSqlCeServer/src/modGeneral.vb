@@ -193,6 +193,7 @@ Module modGeneral
             Sbuff = "ERRS" & Get_Sql_Errors(exp)
             SendData(Sbuff)
         End Try
+        lDBEngine.Dispose()
 
     End Sub
     Sub Create_New_Folder()
@@ -299,9 +300,9 @@ Module modGeneral
 
 
         Sbuff = FI.FullName & strSepchar
-        Sbuff &= Format(FI.LastAccessTime, "dd/MMM/yyyy hh:mm:ss") & strSepchar
-        Sbuff &= Format(FI.CreationTime, "dd/MMM/yyyy hh:mm:ss") & strSepchar
-        Sbuff &= Format(FI.LastWriteTime, "dd/MMM/yyyy hh:mm:ss") & strSepchar
+        Sbuff &= Format(FI.LastAccessTime, "dd/MMM/yyyy HH:mm:ss") & strSepchar
+        Sbuff &= Format(FI.CreationTime, "dd/MMM/yyyy HH:mm:ss") & strSepchar
+        Sbuff &= Format(FI.LastWriteTime, "dd/MMM/yyyy HH:mm:ss") & strSepchar
         Sbuff &= Format(FI.Length, "####,###,##0") & strSepchar
         SendData("INFO" & Sbuff)
 
@@ -317,6 +318,7 @@ Module modGeneral
         scTX = sqlCeConn.BeginTransaction()
         scCom.Transaction = scTX
         If Rbuff = "" Then
+            scTX.Rollback()
             SendData("0")
         Else
             Try
@@ -416,6 +418,7 @@ Module modGeneral
             drSqlResult = Nothing
             SendData("EOFI")
         Catch exp As SqlCeException
+            If Not IsNothing(drSqlResult) Then drSqlResult.Close()
             Sbuff = "ERRS" & Get_Sql_Errors(exp)
             SendData(Sbuff)
         End Try
@@ -589,6 +592,8 @@ Module modGeneral
 
                 Catch exp As SqlCeException
                     SendData("ERRS" & Get_Sql_Errors(exp))
+                    scCom.Dispose()
+                    Exit Sub
                 End Try
                 scCom.Dispose()
             End If
@@ -774,7 +779,7 @@ Module modGeneral
             strFileList = Nothing
             SendData(Sbuff)
         Catch ex As Exception
-            If ex.Message = "DirectoryNotFoundException" Then
+            If TypeOf ex Is DirectoryNotFoundException Then
                 SendData("FLDR")
             Else
                 SendData("ERRS" & ex.ToString)

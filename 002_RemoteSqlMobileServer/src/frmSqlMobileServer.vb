@@ -122,7 +122,7 @@ Public Class frmSqlMobileServer
                         bDone = True
                     Case "MAXR"
                         Try
-                            iMaxRecs = Val(Rbuff)
+                            iMaxRecs = CInt(Rbuff)
                         Catch ex As Exception
                             iMaxRecs = 0
                             If Mid(Rbuff, 1, 5) = "0READ" Then
@@ -404,7 +404,7 @@ Public Class frmSqlMobileServer
             Else
                 Set_Registry_Value("LM", "SOFTWARE\BelbeDor\SqlMobileServer", "Role", "Client")
                 bClient = True
-                Update_Status_Bar("Acting as a Client to " & Remote_Server)
+                Update_Status_Bar("Acting as a Client to " & txtServer.Text)
                 wkRole = "Client"
                 Update_Connect_Caption("Connect")
             End If
@@ -477,6 +477,7 @@ Public Class frmSqlMobileServer
         Add_To_Listbox(Format(Now, "HH:mm:ss:") & ">Connecting...")
         Update_Status_Bar("May be unresponsive until connection..")
         Application.DoEvents()
+        iTries = 0
 
         If bClient Then
             thdTCP = New Thread(AddressOf Connect_To_Server)

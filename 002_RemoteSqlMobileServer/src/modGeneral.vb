@@ -165,6 +165,7 @@ Module modGeneral
             Sbuff = "ERRS" & Get_Sql_Errors(ex)
             SendData(Sbuff)
         End Try
+        mySqlCeEng.Dispose()
     End Sub
     Public Sub Create_New_Folder()
         Current_Position("Create_New_Folder")
@@ -246,9 +247,9 @@ Module modGeneral
         Current_Position("Get_DB_Info")
         Dim strInfoFile As FileInfo = New FileInfo(Rbuff)
         Sbuff = strInfoFile.FullName & strSepchar
-        Sbuff = Sbuff & Format(strInfoFile.LastAccessTime, "dd/MMM/yyyy hh:mm:ss") & strSepchar
-        Sbuff = Sbuff & Format(strInfoFile.CreationTime, "dd/MMM/yyyy hh:mm:ss") & strSepchar
-        Sbuff = Sbuff & Format(strInfoFile.LastWriteTime, "dd/MMM/yyyy hh:mm:ss") & strSepchar
+        Sbuff = Sbuff & Format(strInfoFile.LastAccessTime, "dd/MMM/yyyy HH:mm:ss") & strSepchar
+        Sbuff = Sbuff & Format(strInfoFile.CreationTime, "dd/MMM/yyyy HH:mm:ss") & strSepchar
+        Sbuff = Sbuff & Format(strInfoFile.LastWriteTime, "dd/MMM/yyyy HH:mm:ss") & strSepchar
         Sbuff = Sbuff & Format(strInfoFile.Length, "####,###,##0") & strSepchar
 
         SendData("INFO" & Sbuff)
@@ -270,6 +271,8 @@ Module modGeneral
         sqlCeCmdNonQuery.Transaction = sqlTran
 
         If Rbuff = "" Then
+            sqlTran.Rollback()
+            sqlCeCmdNonQuery.Dispose()
             SendData("0")
             Return
         End If
@@ -364,6 +367,7 @@ Module modGeneral
             drSqlResult = Nothing
             SendData("EOFI")
         Catch ex As SqlCeException
+            If Not IsNothing(drSqlResult) Then drSqlResult.Close()
             Sbuff = "ERRS" & Get_Sql_Errors(ex)
             SendData(Sbuff)
         End Try
@@ -504,6 +508,8 @@ Module modGeneral
                     drSqlResult = Nothing
                 Catch ex As SqlCeException
                     SendData("ERRS" & Get_Sql_Errors(ex))
+                    sqlCeCmdQuery.Dispose()
+                    Return
                 End Try
                 sqlCeCmdQuery.Dispose()
             End If
