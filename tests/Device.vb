@@ -149,8 +149,7 @@ Public Class PC
     End Function
 
     Public Sub Send(ByVal sCommand As String)
-        Dim data As Byte() = Encoding.UTF8.GetBytes(sCommand & "~")
-        mClient.GetStream().Write(data, 0, data.Length)
+        Send_Unfinished(sCommand & "~")
     End Sub
 
     ''' <summary>Sends the start of a command, without its ~.</summary>
