@@ -181,10 +181,10 @@ Public Class Memory
 #End Region
 
     ''' <summary>
-    ''' Adds a tray icon for window handle x and returns the registered message ID used for its
+    ''' Adds a tray icon for window handle hWnd and returns the registered message ID used for its
     ''' callbacks; uID 1 lets DestroyNotifyIcon identify the same icon later.
     ''' </summary>
-    Public Shared Function CreateNotifyIcon(ByVal x As IntPtr, ByVal icon As IntPtr, _
+    Public Shared Function CreateNotifyIcon(ByVal hWnd As IntPtr, ByVal icon As IntPtr, _
                                             ByVal Tooltip As String) As Integer
         Dim tooltipIcon As NOTIFYICONDATA
         Dim cbTooltipIcon As Integer
@@ -204,7 +204,7 @@ Public Class Memory
             tooltipIcon = New NOTIFYICONDATA
             tooltipIcon.cbSize = cbTooltipIcon
             tooltipIcon.hIcon = icon
-            tooltipIcon.hWnd = x
+            tooltipIcon.hWnd = hWnd
             tooltipIcon.uCallbackMessage = nMessageID
             tooltipIcon.uID = 1
             tooltipIcon.uFlags = TrayConstants.NIF_ALL
@@ -239,26 +239,26 @@ Public Class Memory
     End Function
 
     ''' <summary>
-    ''' Removes the tray icon added for window x with uID 1, then destroys the icon handle even if
+    ''' Removes the tray icon added for window hWnd with uID 1, then destroys the icon handle even if
     ''' removal failed, so the caller must not use icon afterwards.
     ''' </summary>
-    Public Shared Sub DestroyNotifyIcon(ByVal x As IntPtr, ByVal icon As IntPtr)
+    Public Shared Sub DestroyNotifyIcon(ByVal hWnd As IntPtr, ByVal icon As IntPtr)
         Dim tooltipIcon As NOTIFYICONDATA
-        Dim cdTooltipIcon As Integer
+        Dim cbTooltipIcon As Integer
         Dim pTooltipIcon As IntPtr
 
         tooltipIcon = New NOTIFYICONDATA
 
         ' Uses the same size and uID as CreateNotifyIcon so the removal matches the icon added
         ' earlier.
-        cdTooltipIcon = Marshal.SizeOf(tooltipIcon) + (64 * Marshal.SystemDefaultCharSize)
+        cbTooltipIcon = Marshal.SizeOf(tooltipIcon) + (64 * Marshal.SystemDefaultCharSize)
 
-        tooltipIcon.cbSize = cdTooltipIcon
-        tooltipIcon.hWnd = x
+        tooltipIcon.cbSize = cbTooltipIcon
+        tooltipIcon.hWnd = hWnd
         tooltipIcon.uID = 1
 
         Try
-            pTooltipIcon = AllocHLocal(cdTooltipIcon)
+            pTooltipIcon = AllocHLocal(cbTooltipIcon)
             Marshal.StructureToPtr(tooltipIcon, pTooltipIcon, False)
 
             ' uFlags is not set, not necessary when using NIM_DELETE
@@ -316,9 +316,9 @@ Public Class Memory
         Const WM_LBUTTONDOWN As Integer = &H201
         Const WM_NOTIFY_TRAY As Integer = &H400 + 2001
 
-        Dim example As System.Windows.Forms.Form
-        Public Sub New(ByVal example As System.Windows.Forms.Form)
-            Me.example = example
+        Dim mainForm As System.Windows.Forms.Form
+        Public Sub New(ByVal mainForm As System.Windows.Forms.Form)
+            Me.mainForm = mainForm
 
         End Sub
         Protected Overrides Sub WndProc(ByRef msg As Microsoft.WindowsCE.Forms.Message)
@@ -331,15 +331,15 @@ Public Class Memory
                 ' the base handler.
                 Case WM_LBUTTONDOWN, WM_NOTIFY_TRAY, &HC004, &HC008
 
-                    example.Visible = True
-                    example.BringToFront()
-                    example.Show()
+                    mainForm.Visible = True
+                    mainForm.BringToFront()
+                    mainForm.Show()
                     Dim IDHandle As IntPtr
                     ' The native handle is found by the form's current caption, so this depends on
                     ' Text matching the window title at this moment.
-                    IDHandle = FindWindow(Nothing, example.Text)
+                    IDHandle = FindWindow(Nothing, mainForm.Text)
                     Dim isFocused As Boolean = Memory.SetForegroundWindow(IDHandle)
-                    example.Refresh()
+                    mainForm.Refresh()
 
                 Case Else
                     MyBase.WndProc(msg)
