@@ -62,7 +62,6 @@ Public Class Registry
     ''' nonzero, so a key that cannot be opened gives Nothing.
     ''' </summary>
     Public Shared Function Get_Registry_Value(ByVal sKey As String, ByVal sItem As String) As String
-        Dim polkey As Registry = New Registry()
         Dim intHkey As Integer
         Dim strResult As String
         ' Open local machines key
@@ -115,13 +114,9 @@ Public Class Registry
     ''' </summary>
     Public Shared Function OpenKey(ByVal RootKey As RootKey, ByVal SubKey As String) As Int32
         Dim result As Int32 = 0
-        Dim chars As Char() = New Char(SubKey.Length - 1) {}
         Dim openResult As Integer = 0
 
         Try
-            ' Convert subkey to a char array
-            chars = SubKey.ToCharArray()
-
             openResult = RegOpenKeyExW(RootKey, SubKey, 0, 0, result)
 
         Catch ex As Exception
@@ -139,15 +134,11 @@ Public Class Registry
     Public Shared Function CreateKey(ByVal RootKey As RootKey, ByVal SubKey As String, ByVal KeyClass As String, ByRef Disposition As KeyDisposition) As Int32
         Dim result As Int32 = 0
         Dim liDisposition As Int32 = 0
-        Dim chars As Char() = New Char(SubKey.Length - 1) {}
-        Dim intExistingKey As Integer = 0
+        Dim liSecurityAttributes As Int32 = 0
         Dim createResult As Integer = 0
 
         Try
-            ' Convert subkey to a char array
-            chars = SubKey.ToCharArray()
-
-            createResult = RegCreateKeyExW(RootKey, SubKey, 0, KeyClass, 0, 0, intExistingKey, result, liDisposition)
+            createResult = RegCreateKeyExW(RootKey, SubKey, 0, KeyClass, 0, 0, liSecurityAttributes, result, liDisposition)
 
         Catch ex As Exception
             MsgBox("Exception creating key: " & ex.Message)
