@@ -63,8 +63,6 @@ Module modGeneral
         Sbuff = ""
         Dim scCom As New SqlCeCommand(Rbuff, sqlCeConn)
         scCom.CommandType = CommandType.Text
-        Dim curFieldIndex As Integer
-        Dim RecCount As Integer = 0
         Try
             drSqlResult = scCom.ExecuteReader(CommandBehavior.Default)
             Do While drSqlResult.Read()
@@ -165,7 +163,6 @@ Module modGeneral
     Public Function Get_Sql_Errors(ByVal ex As SqlCeException) As String
         Dim sqlErr As SqlCeError
         Dim sqlErrs As SqlCeErrorCollection = ex.Errors
-        Dim innerException As Exception = ex.InnerException
         Dim str As String
         For Each sqlErr In sqlErrs
             str &= vbCr & " Error Code: " & sqlErr.HResult.ToString("X")
@@ -219,8 +216,8 @@ Module modGeneral
         Dim sTempFile As String
 
         Dim sBase As String
-        Dim fs As FileInfo
-        Dim inode As Integer
+        Dim FI As FileInfo
+        Dim iPos As Integer
 
         Dim FileSize1 As Integer
         Dim FileSize2 As Integer
@@ -229,17 +226,17 @@ Module modGeneral
 
         compressDbName = Replace(sBase, ".sdf", ".sdf.tmp", Compare:=CompareMethod.Text)
 
-        inode = InStr(Rbuff, ";")
-        If inode Then
-            sDataFile = Mid(Rbuff, 1, inode - 1)
+        iPos = InStr(Rbuff, ";")
+        If iPos Then
+            sDataFile = Mid(Rbuff, 1, iPos - 1)
             sTempFile = sDataFile & ".tmp"
         Else
             sDataFile = sBase
             sTempFile = compressDbName
         End If
 
-        fs = New FileInfo(sDataFile)
-        FileSize1 = fs.Length
+        FI = New FileInfo(sDataFile)
+        FileSize1 = FI.Length
 
         If File.Exists(sTempFile) Then
             File.Delete(sTempFile)
@@ -268,8 +265,8 @@ Module modGeneral
             File.Move(sTempFile, sDataFile)
 
             engine.Dispose()
-            fs = New FileInfo(sDataFile)
-            FileSize2 = fs.Length
+            FI = New FileInfo(sDataFile)
+            FileSize2 = FI.Length
             SendData("COOK" & Format((FileSize1 - FileSize2), "###,###,##0") & " bytes saved by compact operation")
 
         Catch exp As SqlCeException
@@ -309,7 +306,7 @@ Module modGeneral
     End Sub
     Sub Execute_Sql()
         Current_Position("Execute SQL")
-        Dim scCom As New SqlCeCommand
+        Dim scCom As SqlCeCommand
         Dim retCount As Integer
         scCom = New SqlCeCommand(Rbuff, sqlCeConn)
         scCom.CommandType = CommandType.Text
@@ -739,7 +736,7 @@ Module modGeneral
 
     Sub Check_Files(ByVal fn As String)
         Current_Position("Check Files")
-        arrBases.Add(fn & strSepchar & CType(SqlMobile_Version(fn), String) & strSepchar)
+        arrBases.Add(fn & strSepchar & SqlMobile_Version(fn) & strSepchar)
         sFoundSoFar = sFoundSoFar & fn & vbCrLf
     End Sub
     Sub Add_Files_From_Root()
@@ -760,7 +757,6 @@ Module modGeneral
         Dim dirInfo As New DirectoryInfo(Rbuff)
         Dim subDir As DirectoryInfo
         Dim strFileList As ArrayList
-        Dim attr As FileAttributes = FileAttributes.Directory Or FileAttributes.Temporary
 
 
         strFileList = New ArrayList
