@@ -18,7 +18,7 @@ Module modGeneral
     Public Function DestroyWindow(ByVal hwnd As IntPtr) As Integer
     End Function
 
-    Public Declare Function [SendMessage] Lib "Coredll" Alias "SendMessageW" (ByVal hWnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
+    Public Declare Function SendMessage Lib "Coredll" Alias "SendMessageW" (ByVal hWnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
     Private RegistryKey As Microsoft.Win32.RegistryKey
 
     Public ASCII As New System.Text.ASCIIEncoding
@@ -62,7 +62,6 @@ Module modGeneral
         Sbuff = ""
         Dim sqlCeCmdQuery As SqlCeCommand = New SqlCeCommand(Rbuff, sqlCeConn)
         sqlCeCmdQuery.CommandType = CommandType.Text
-        Dim i As Integer = 0
         Try
             drSqlResult = sqlCeCmdQuery.ExecuteReader(CommandBehavior.Default)
             Do While drSqlResult.Read
@@ -99,8 +98,8 @@ Module modGeneral
     End Function
     Public Function WaitForResponse() As Integer
 
-        Dim result As String, Data As Integer, Buffer() As [Byte]
-        Buffer = New [Byte](4096) {}
+        Dim result As String, byteRead As Integer, Buffer() As Byte
+        Buffer = New Byte(4096) {}
         result = ""
 
         'Run a loop until we get back the end of message character (~) - it ensures that all the
@@ -108,32 +107,31 @@ Module modGeneral
         Do
             Try
                 'look for the incoming data
-                Data = Client.Receive(Buffer, Buffer.Length, 0)
+                byteRead = Client.Receive(Buffer, Buffer.Length, SocketFlags.None)
 
             Catch
                 'something has gone wrong if the socket object reference is nothing
                 If Not bFullyConnected Then
                     result = "****~"
-                    Data = 5
+                    byteRead = 5
                     Exit Do
                 End If
-                Data = 0
+                byteRead = 0
             End Try
             'nothing read: the connection is closed or lost, so the command is dropped
-            If Data = 0 Then result = ""
+            If byteRead = 0 Then result = ""
             'convert the data into a readable string
-            result = result & System.Text.Encoding.Default.GetString(Buffer, 0, Data)
+            result = result & System.Text.Encoding.Default.GetString(Buffer, 0, byteRead)
         Loop Until IsValidResponse(result)
         'return  the number of bytes transferred
         strSentBack = result
-        Return Data
+        Return byteRead
     End Function
 
     Public Function Get_Sql_Errors(ByVal ex As SqlCeException) As String
 
         Dim err As SqlCeError
         Dim errorCollection As SqlCeErrorCollection = ex.Errors
-        Dim e As Exception = ex.InnerException
         'loop through the collection, printing out key properties
         'for each error
         Dim s As String = ""
@@ -185,51 +183,51 @@ Module modGeneral
         'Close any open connection.
         sqlCeConn.Close()
 
-        Dim sTempFile, sTopLine As String
-        sTopLine = Rbuff
-        sTempFile = Replace(sTopLine, ".sdf", ".sdf.tmp", Compare:=CompareMethod.Text)
+        Dim compressDbName, sBase As String
+        sBase = Rbuff
+        compressDbName = Replace(sBase, ".sdf", ".sdf.tmp", Compare:=CompareMethod.Text)
 
-        Dim pos, pData As Long, qData As String, i As Integer
-        Dim sFullName As String
-        i = InStr(Rbuff, ";")
-        If i <> 0 Then
-            sFullName = Mid(Rbuff, 1, i - 1)
-            qData = sFullName & ".tmp"
+        Dim FileSize2, FileSize1 As Long, sTempFile As String, iPos As Integer
+        Dim sDataFile As String
+        iPos = InStr(Rbuff, ";")
+        If iPos <> 0 Then
+            sDataFile = Mid(Rbuff, 1, iPos - 1)
+            sTempFile = sDataFile & ".tmp"
         Else
-            sFullName = sTopLine
-            qData = sTempFile
+            sDataFile = sBase
+            sTempFile = compressDbName
         End If
-        Dim strInfoFile As FileInfo = New FileInfo(sFullName)
-        pData = strInfoFile.Length
+        Dim FI As FileInfo = New FileInfo(sDataFile)
+        FileSize1 = FI.Length
 
         'Copy the database
-        If File.Exists(qData) Then File.Delete(qData)    'Just in case it's already there
+        If File.Exists(sTempFile) Then File.Delete(sTempFile)    'Just in case it's already there
         Try
-            File.Copy(sFullName, qData)
+            File.Copy(sDataFile, sTempFile)
         Catch ex As Exception
             SendData("COERUnable to copy the database - Error was " & Err.Number & ":" & Err.Description)
             Return
         End Try
-        File.Delete(qData)
+        File.Delete(sTempFile)
 
         'Do the compact
-        Dim mySqlCeEng As SqlCeEngine = New SqlCeEngine("Data Source = " & sTopLine)
+        Dim mySqlCeEng As SqlCeEngine = New SqlCeEngine("Data Source = " & sBase)
         Try
-            mySqlCeEng.Compact("Data Source = " & sTempFile)
+            mySqlCeEng.Compact("Data Source = " & compressDbName)
             mySqlCeEng.Dispose()
-            File.Delete(sFullName)
-            File.Move(qData, sFullName)
+            File.Delete(sDataFile)
+            File.Move(sTempFile, sDataFile)
             mySqlCeEng.Dispose()    'Make sure old one doesn't get reused
 
-            strInfoFile = New FileInfo(sFullName)
-            pos = strInfoFile.Length
-            SendData("COOK" & Format(pData - pos, "###,###,##0") & " bytes saved by compact operation")
+            FI = New FileInfo(sDataFile)
+            FileSize2 = FI.Length
+            SendData("COOK" & Format(FileSize1 - FileSize2, "###,###,##0") & " bytes saved by compact operation")
         Catch ex As SqlCeException
             mySqlCeEng.Dispose()
             Sbuff = "ERRS" & Get_Sql_Errors(ex)
             SendData(Sbuff)
         Catch ex As IOException
-            SendData("COERUnable to put the compacted database in place, it is kept as " & qData & " - Error was " & ex.Message)
+            SendData("COERUnable to put the compacted database in place, it is kept as " & sTempFile & " - Error was " & ex.Message)
         End Try
     End Sub
     Public Sub Kill_Dbase()
@@ -245,19 +243,19 @@ Module modGeneral
     End Sub
     Public Sub Get_DB_Info()
         Current_Position("Get_DB_Info")
-        Dim strInfoFile As FileInfo = New FileInfo(Rbuff)
-        Sbuff = strInfoFile.FullName & strSepchar
-        Sbuff = Sbuff & Format(strInfoFile.LastAccessTime, "dd/MMM/yyyy HH:mm:ss") & strSepchar
-        Sbuff = Sbuff & Format(strInfoFile.CreationTime, "dd/MMM/yyyy HH:mm:ss") & strSepchar
-        Sbuff = Sbuff & Format(strInfoFile.LastWriteTime, "dd/MMM/yyyy HH:mm:ss") & strSepchar
-        Sbuff = Sbuff & Format(strInfoFile.Length, "####,###,##0") & strSepchar
+        Dim FI As FileInfo = New FileInfo(Rbuff)
+        Sbuff = FI.FullName & strSepchar
+        Sbuff = Sbuff & Format(FI.LastAccessTime, "dd/MMM/yyyy HH:mm:ss") & strSepchar
+        Sbuff = Sbuff & Format(FI.CreationTime, "dd/MMM/yyyy HH:mm:ss") & strSepchar
+        Sbuff = Sbuff & Format(FI.LastWriteTime, "dd/MMM/yyyy HH:mm:ss") & strSepchar
+        Sbuff = Sbuff & Format(FI.Length, "####,###,##0") & strSepchar
 
         SendData("INFO" & Sbuff)
     End Sub
     Public Sub Execute_Sql()
         Current_Position("Execute SQL")
         Dim i As Integer
-        Dim sqlCeCmdNonQuery As SqlCeCommand = New SqlCeCommand
+        Dim sqlCeCmdNonQuery As SqlCeCommand
 
         sqlCeCmdNonQuery = New SqlCeCommand(Rbuff, sqlCeConn)
         sqlCeCmdNonQuery.CommandType = CommandType.Text
@@ -417,24 +415,24 @@ Module modGeneral
         Dim sqlCeCmdQuery As SqlCeCommand = New SqlCeCommand(Sql, sqlCeConn)
         sqlCeCmdQuery.CommandType = CommandType.Text
         sqlCeCmdQuery.Parameters.Add(New SqlCeParameter("@TableName", sTable))
-        Dim s, t As String
+        Dim sID, str As String
         Try
             drSqlResult = sqlCeCmdQuery.ExecuteReader(CommandBehavior.Default)
             Do While drSqlResult.Read()
-                t = ""
+                str = ""
                 i = 0
                 Do
-                    t = t & drSqlResult(i).ToString & strSepchar
+                    str = str & drSqlResult(i).ToString & strSepchar
                     i = i + 1
                 Loop Until i > 25
                 If drSqlResult(11).ToString = "int" Then
-                    s = Is_ID_Column(sTable, drSqlResult(3).ToString)
+                    sID = Is_ID_Column(sTable, drSqlResult(3).ToString)
                 Else
-                    s = "0|0|0||"
-                    s = "0" & strSepchar & "0" & strSepchar & "0" & strSepchar & strSepchar
+                    sID = "0|0|0||"
+                    sID = "0" & strSepchar & "0" & strSepchar & "0" & strSepchar & strSepchar
                 End If
-                t = t & s
-                SendData("FLDS" & t)
+                str = str & sID
+                SendData("FLDS" & str)
 
                 'Send back the next command
                 Rbuff = ""
@@ -448,7 +446,7 @@ Module modGeneral
             Loop
             drSqlResult.Close()
             drSqlResult = Nothing
-            t = ""
+            str = ""
             SendData("ENDF")
         Catch ex As SqlCeException
             SendData("ERRS" & Get_Sql_Errors(ex))
@@ -457,7 +455,7 @@ Module modGeneral
     End Sub
     Public Sub Get_List_Of_Fields(ByVal sTable As String)
         Current_Position("Get List Of Field Names")
-        Dim X, Y As Integer, sFieldName As String
+        Dim X, iDataType As Integer, sDataType As String
         Dim sqlCeCmdQuery As SqlCeCommand
 
         Dim strFields As String = ""
@@ -475,28 +473,28 @@ Module modGeneral
                     drSqlResult = sqlCeCmdQuery.ExecuteReader(CommandBehavior.Default)
                     Do While drSqlResult.Read()
                         strFields = strFields & drSqlResult(3).ToString & ","
-                        sFieldName = drSqlResult(11).ToString
-                        Select Case sFieldName
-                            Case "smallint" : Y = 2
-                            Case "int" : Y = 3
-                            Case "real" : Y = 4
-                            Case "float" : Y = 5
-                            Case "money" : Y = 6
-                            Case "bit" : Y = 11
-                            Case "tinyint" : Y = 17
-                            Case "bigint" : Y = 20
-                            Case "uniqueidentifier" : Y = 72
-                            Case "binary" : Y = 128
-                            Case "varbinary" : Y = 128
-                            Case "image" : Y = 128
-                            Case "ntext" : Y = 130
-                            Case "nchar" : Y = 130
-                            Case "nvarchar" : Y = 130
-                            Case "numeric" : Y = 131
-                            Case "datetime" : Y = 135
-                            Case Else : Y = 130
+                        sDataType = drSqlResult(11).ToString
+                        Select Case sDataType
+                            Case "smallint" : iDataType = 2
+                            Case "int" : iDataType = 3
+                            Case "real" : iDataType = 4
+                            Case "float" : iDataType = 5
+                            Case "money" : iDataType = 6
+                            Case "bit" : iDataType = 11
+                            Case "tinyint" : iDataType = 17
+                            Case "bigint" : iDataType = 20
+                            Case "uniqueidentifier" : iDataType = 72
+                            Case "binary" : iDataType = 128
+                            Case "varbinary" : iDataType = 128
+                            Case "image" : iDataType = 128
+                            Case "ntext" : iDataType = 130
+                            Case "nchar" : iDataType = 130
+                            Case "nvarchar" : iDataType = 130
+                            Case "numeric" : iDataType = 131
+                            Case "datetime" : iDataType = 135
+                            Case Else : iDataType = 130
                         End Select
-                        strFields = strFields & Y & ","
+                        strFields = strFields & iDataType & ","
 
                         If IsDBNull(drSqlResult(13)) Then
                             strFields = strFields & "0" & strSepchar
@@ -645,9 +643,6 @@ Module modGeneral
         Current_Position("Display Child Nodes")
         Dim di As DirectoryInfo = New DirectoryInfo(Rbuff)
         Dim directoryArray As ArrayList = New ArrayList()
-        ' Create a new FileAttribute enumeration, and assign it the values of 
-        ' "Directory" and "Temporary".
-        Dim attributes As FileAttributes = FileAttributes.Temporary Or FileAttributes.Directory
 
         Sbuff = "FLDR"
         Try
@@ -676,7 +671,7 @@ Module modGeneral
     End Sub
     Public Sub Load_Ignored_Bases()
 
-        Dim sAppPath As String, sIgnoreFile As String
+        Dim sAppPath As String, sIgnoreFolder As String
         Dim MyFile As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase
         Dim x As Integer = InStrRev(MyFile, "\")
         If x = 0 Then
@@ -691,10 +686,10 @@ Module modGeneral
         End If
         Dim myFileStream As StreamReader = New StreamReader(sAppPath & "ignore.txt")
         Do While myFileStream.Peek >= 0
-            sIgnoreFile = myFileStream.ReadLine()
+            sIgnoreFolder = myFileStream.ReadLine()
             iIgnore = iIgnore + 1
             ReDim Preserve sIgnore(iIgnore)
-            sIgnore(iIgnore) = sIgnoreFile
+            sIgnore(iIgnore) = sIgnoreFolder
         Loop
         myFileStream.Close()
     End Sub
@@ -767,7 +762,7 @@ Module modGeneral
         Return sqlMobileDb
     End Function
 
-    Public Function Get_Registry_Value(ByVal xSection As String, ByVal xKeyName As String, ByVal xSubKey As String, ByVal bNumeric As Boolean) As String
+    Public Function Get_Registry_Value(ByVal xSection As String, ByVal xKeyName As String, ByVal xValueName As String, ByVal bNumeric As Boolean) As String
 
         If bNumeric Then
             Get_Registry_Value = CStr(0)
@@ -782,14 +777,14 @@ Module modGeneral
                 RegistryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(xKeyName)
         End Select
         For i As Integer = 0 To RegistryKey.ValueCount - 1
-            If RegistryKey.GetValueNames()(i) = xSubKey Then
-                Get_Registry_Value = RegistryKey.GetValue(xSubKey).ToString
+            If RegistryKey.GetValueNames()(i) = xValueName Then
+                Get_Registry_Value = RegistryKey.GetValue(xValueName).ToString
                 Exit For
             End If
         Next i
         RegistryKey.Close()
     End Function
-    Public Sub Set_Registry_Value(ByVal xSection As String, ByVal xKeyName As String, ByVal xSubKey As String, ByVal xValue As String)
+    Public Sub Set_Registry_Value(ByVal xSection As String, ByVal xKeyName As String, ByVal xValueName As String, ByVal xValue As String)
 
         Select Case xSection
             Case "CU"
@@ -800,7 +795,7 @@ Module modGeneral
 
 
         'Set the value.
-        RegistryKey.SetValue(xSubKey, xValue)
+        RegistryKey.SetValue(xValueName, xValue)
         ' Close the key.
         RegistryKey.Close()
 
