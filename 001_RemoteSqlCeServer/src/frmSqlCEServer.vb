@@ -333,7 +333,7 @@ Public Class frmSqlCEServer
         If iTries > 6 Then CloseDown()
     End Sub
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmSqlCEServer_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Current_Position("Form Load")
         Me.Icon = CType(resources.GetObject("$this.Icon"), Icon)
 

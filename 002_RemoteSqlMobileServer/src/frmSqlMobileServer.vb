@@ -316,7 +316,7 @@ Public Class frmSqlMobileServer
         If iTries > 6 Then CloseDown()
     End Sub
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmSqlMobileServer_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Current_Position("Form Load")
         Me.Icon = CType(resources.GetObject("$this.Icon"), Icon)
         xmessageWindow = New Memory.hwMessageWindow(Me)
@@ -430,7 +430,7 @@ Public Class frmSqlMobileServer
         Update_Settings_Status()
     End Sub
 
-    Private Sub frmSqlCEServer_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
+    Private Sub frmSqlMobileServer_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         Try
             Memory.DestroyNotifyIcon(xmessageWindow.Hwnd, xIcon)
         Catch ex As Exception
