@@ -187,7 +187,7 @@ Module modGeneral
         sBase = Rbuff
         compressDbName = Replace(sBase, ".sdf", ".sdf.tmp", Compare:=CompareMethod.Text)
 
-        Dim FileSize2, FileSize1 As Long, sTempFile As String, iPos As Integer
+        Dim FileSize1, FileSize2 As Long, sTempFile As String, iPos As Integer
         Dim sDataFile As String
         iPos = InStr(Rbuff, ";")
         If iPos <> 0 Then
